@@ -61,7 +61,7 @@ namespace Sendemail
                 mail.Subject = subject;
                 var sFrom2 = from;
                 // Reply-To is set to the same address as From.
-                mail.Headers.Add("Reply-To", sFrom2);
+                mail.ReplyToList.Add(sFrom2);
                 mail.Body = body;
                 mail.IsBodyHtml = true;
                 // The log file is reopened and closed once per recipient, so each entry is flushed
