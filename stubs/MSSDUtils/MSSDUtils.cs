@@ -14,20 +14,21 @@ namespace MSSDUtils
         // leaving every other line as it was.
         public static void sysIniWriteValue(string file, string section, string key, string value)
         {
+            string entry = key + "=" + value;
             var lines = File.Exists(file) ? new List<string>(File.ReadAllLines(file)) : new List<string>();
             int start = lines.FindIndex(l => l.Trim().Equals("[" + section + "]", StringComparison.OrdinalIgnoreCase));
             if (start < 0)
             {
                 lines.Add("[" + section + "]");
-                lines.Add(key + "=" + value);
+                lines.Add(entry);
             }
             else
             {
                 int end = lines.FindIndex(start + 1, l => l.TrimStart().StartsWith("["));
                 if (end < 0) end = lines.Count;
                 int at = lines.FindIndex(start + 1, end - start - 1, l => l.Split('=')[0].Trim().Equals(key, StringComparison.OrdinalIgnoreCase));
-                if (at < 0) lines.Insert(end, key + "=" + value);
-                else lines[at] = key + "=" + value;
+                if (at < 0) lines.Insert(end, entry);
+                else lines[at] = entry;
             }
             File.WriteAllLines(file, lines);
         }
