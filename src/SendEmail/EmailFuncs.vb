@@ -179,8 +179,8 @@ Module EmailFuncs
             DebugOutput("Email Body: " & strBody)
             objMailMsg.Body = strBody
         Catch ex As Exception
-            ' The run continues after this message, so the send below is still attempted.
-            Output("Failed to create email, Error: " & ex.Message & vbCrLf & "email to count= " & strEmailTo.Count & vbCrLf & "subject = " & strSubject, True)
+            ' Die ends the process, so an incomplete email is not sent.
+            Die("Failed to create email, Error: " & ex.Message & vbCrLf & "email to count= " & strEmailTo.Count & vbCrLf & "subject = " & strSubject)
         End Try
 
         If strAttachmentFile.Count > 0 Then

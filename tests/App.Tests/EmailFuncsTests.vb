@@ -69,6 +69,13 @@ Public Class EmailFuncsTests
     End Sub
 
     <Fact>
+    Public Sub AddressThatCannotBeParsedSendsNothing()
+        Dim output As String = Run("from@x.test", "a@x.test;b@", "subject", "body", "", "127.0.0.1", Port)
+        Assert.Contains("Failed to create email, Error:", output)
+        Assert.DoesNotContain("Email Sent!", output)
+    End Sub
+
+    <Fact>
     Public Sub ServerThatCannotBeReachedIsReported()
         Assert.Contains("Failed to send email, Error:", Run("from@x.test", "a@x.test", "subject", "body", "", "127.0.0.1", "1"))
     End Sub
