@@ -122,7 +122,7 @@ Module EmailFuncs
                 strbody = txt
             End If
         Catch ex As Exception
-            strbody = txt
+            Die("Failed to read email body, Error: " & ex.Message & " file = " & txt)
         End Try
         Return strbody
     End Function
