@@ -40,6 +40,7 @@ namespace SendEmail
         public static DataTable sbGetJobList(string rsSendDt, string rsCheckEmailAddress)
         {
             OleDbParameter oDb = null;
+            msError = "";
 
             try
             {
@@ -93,10 +94,11 @@ namespace SendEmail
                 return dt;
 
             }
-            catch (Exception)
+            catch (Exception ex)
             {
                 // Any failure, including a failed connection that leaves oleDbCn null, yields an
-                // empty table. Callers therefore see the same result as "no mail due".
+                // empty table, with its cause in msError so callers can tell it from "no mail due".
+                msError = ex.Message;
                 return new DataTable();
             }
             finally
