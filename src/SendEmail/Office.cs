@@ -78,6 +78,7 @@ namespace SendEmail
                     // machine's ANSI code page.
                     StreamReader sr = new StreamReader(fiSignature[0].FullName, Encoding.Default);
                     signature = sr.ReadToEnd();
+                    sr.Close();
                 }
             }
             return signature;
