@@ -56,12 +56,10 @@ namespace Sendemail
                 }
 
                 MailMessage mail = new MailMessage();
-                var sFrom = from;
-                mail.From = new MailAddress(sFrom, "Asistencia");
+                mail.From = new MailAddress(from, "Asistencia");
                 mail.Subject = subject;
-                var sFrom2 = from;
                 // Reply-To is set to the same address as From.
-                mail.ReplyToList.Add(sFrom2);
+                mail.ReplyToList.Add(from);
                 mail.Body = body;
                 mail.IsBodyHtml = true;
                 // The log file is reopened and closed once per recipient, so each entry is flushed
@@ -75,14 +73,14 @@ namespace Sendemail
                         Log("Correo: " + from, w);
                     }
                 }
-                SmtpClient smtp2 = new SmtpClient();
-                smtp2.Port = int.Parse(port + "");
-                smtp2.EnableSsl = true;
-                smtp2.DeliveryMethod = SmtpDeliveryMethod.Network;
-                smtp2.UseDefaultCredentials = false;
-                smtp2.Credentials = new NetworkCredential(user, pass);
-                smtp2.Host = host;
-                smtp2.Send(mail);
+                SmtpClient smtp = new SmtpClient();
+                smtp.Port = port;
+                smtp.EnableSsl = true;
+                smtp.DeliveryMethod = SmtpDeliveryMethod.Network;
+                smtp.UseDefaultCredentials = false;
+                smtp.Credentials = new NetworkCredential(user, pass);
+                smtp.Host = host;
+                smtp.Send(mail);
 
                 Console.WriteLine("True");
             }
