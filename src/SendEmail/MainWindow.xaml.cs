@@ -48,18 +48,18 @@ namespace SendEmail
                     cIniFile.sysIniWriteValue(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) + "\\MSSBO.INI", "SENDEMAIL", "LASTERROR", "");
                     // Index 0 is the executable path; arguments 1 to 12 are positional, and fewer
                     // than twelve makes an index throw, which is logged below.
-                    lEmailServerType = CommandLineArgs[1].ToString();
-                    lEmailServer = CommandLineArgs[2].ToString();
-                    lEmailAccount = CommandLineArgs[3].ToString();
-                    lEmailUser = CommandLineArgs[4].ToString();
-                    lEmailPassword = CommandLineArgs[5].ToString();
-                    lEmailRecepient = CommandLineArgs[6].ToString();
-                    lFrom = CommandLineArgs[7].ToString();
-                    lSubject = CommandLineArgs[8].ToString();
-                    lMessage = CommandLineArgs[9].ToString();
-                    lAttachFile = CommandLineArgs[10].ToString();
-                    lPort = cConversions.sysStringToInt(CommandLineArgs[11].ToString());
-                    lSSL = cConversions.sysStringToInt(CommandLineArgs[12].ToString());
+                    lEmailServerType = CommandLineArgs[1];
+                    lEmailServer = CommandLineArgs[2];
+                    lEmailAccount = CommandLineArgs[3];
+                    lEmailUser = CommandLineArgs[4];
+                    lEmailPassword = CommandLineArgs[5];
+                    lEmailRecepient = CommandLineArgs[6];
+                    lFrom = CommandLineArgs[7];
+                    lSubject = CommandLineArgs[8];
+                    lMessage = CommandLineArgs[9];
+                    lAttachFile = CommandLineArgs[10];
+                    lPort = cConversions.sysStringToInt(CommandLineArgs[11]);
+                    lSSL = cConversions.sysStringToInt(CommandLineArgs[12]);
                     string strRet = "";
                     
                     List<string> to = new List<string>();
